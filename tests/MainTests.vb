@@ -84,6 +84,14 @@ Public Class MainTests
     End Sub
 
     <Fact>
+    Public Sub NoArgumentPrintsTheHelp()
+        Dim r = Run("")
+        Assert.Equal(0, r.Item1)
+        Assert.Contains("Syntaxe : EmptyDir /a|/y|/-y /d|/f dossier", r.Item2)
+        Assert.DoesNotContain("Impossible d'afficher", r.Item2)
+    End Sub
+
+    <Fact>
     Public Sub NoPathReportsTheExceptionWith255()
         Dim r = Run("/a /d")
         Assert.Equal(255, r.Item1)
