@@ -70,7 +70,7 @@ Public Class ClsAnalyse
                         Do
                             Console.Write(pDirectory.FullName & " (Oui/Non/Tous) : ")
                             Select Case Console.ReadLine.ToLower
-                                Case "o" : pDirectory.Delete()
+                                Case "o" : pDirectory.Delete() : mNbDir += 1
                                     Exit Do
                                 Case "n" : Exit Do
                                 ' From here on, every remaining folder is deleted without asking.

@@ -67,6 +67,22 @@ Public Class MainTests
         Assert.Contains("Nombre de répertoires trouvés : 3", r.Item2)
     End Sub
 
+    ' x/p/leaf and x/q/leaf are alike, so the order in which the folder lists them does not
+    ' matter. The first leaf gets an answer that is not o/n/t, then "o"; its parent, left empty,
+    ' gets "n"; the other leaf gets "t", which deletes it and then its parent without asking.
+    <Fact>
+    Public Sub ConfirmAsksForEachFolderUntilAll()
+        Directory.CreateDirectory(Path.Combine("x", "p", "leaf"))
+        Directory.CreateDirectory(Path.Combine("x", "q", "leaf"))
+        Dim r = Run("/y /d x", "peut-etre" & vbLf & "o" & vbLf & "N" & vbLf & "t" & vbLf)
+        Assert.Equal(0, r.Item1)
+        Dim left() As String = Directory.GetDirectories("x")
+        Assert.Single(left)
+        Assert.Empty(Directory.GetDirectories(left(0)))
+        Assert.Equal(4, r.Item2.Split({" (Oui/Non/Tous) : "}, StringSplitOptions.None).Length - 1)
+        Assert.Contains("Nombre de répertoires trouvés : 3", r.Item2)
+    End Sub
+
     <Theory>
     <InlineData("/a /y /d x", "/a, /-y et /y ne peuvent pas etre utiliser en meme temps")>
     <InlineData("/a x", "/d et /f ne peuvent pas etre utiliser en meme temps")>
