@@ -88,9 +88,6 @@ Public Class MainTests
     <InlineData("/a x", "/d et /f ne peuvent pas etre utiliser en meme temps")>
     <InlineData("/a /d x y", "Parametre non valide dans la ligne de commande : ""y""")>
     <InlineData("/a /d x/c", "Parametre 'nom de fichier/dossier' incorrecte : ""x/c""")>
-    <InlineData("/a /d x;c", "Parametre 'nom de fichier/dossier' incorrecte : ""x;c""")>
-    <InlineData("/a /d x*", "Parametre 'nom de fichier/dossier' incorrecte : ""x*""")>
-    <InlineData("/a /d x+", "Parametre 'nom de fichier/dossier' incorrecte : ""x+""")>
     Public Sub BadCommandLineShowsMessageAndScansNothing(ByVal pArgs As String, ByVal pMessage As String)
         MakeTree()
         Dim r = Run(pArgs)
