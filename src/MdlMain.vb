@@ -130,15 +130,16 @@ Module MdlMain
             Dim assembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
             ' The name is the root namespace plus the file name. A missing resource returns
             ' Nothing, so the NullReferenceException below means "not found".
-            Dim myStream As Stream = assembly.GetManifestResourceStream("EmptyDir.HelpFile.txt")
+            Using myStream As Stream = assembly.GetManifestResourceStream("EmptyDir.HelpFile.txt")
 
-            ' A VB upper bound of Length-1 allocates exactly Length bytes.
-            Dim byteArray() As Byte = New [Byte](CInt(myStream.Length - 1)) {}
+                ' A VB upper bound of Length-1 allocates exactly Length bytes.
+                Dim byteArray() As Byte = New [Byte](CInt(myStream.Length - 1)) {}
 
-            ' Lecture du binaire
-            myStream.Read(byteArray, 0, byteArray.Length)
+                ' Lecture du binaire
+                myStream.Read(byteArray, 0, byteArray.Length)
 
-            Console.WriteLine(ConvertByteArrayToString(byteArray))
+                Console.WriteLine(ConvertByteArrayToString(byteArray))
+            End Using
 
         Catch ex As Exception
             If TypeOf ex Is NullReferenceException Then
