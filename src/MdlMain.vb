@@ -133,7 +133,7 @@ Module MdlMain
             Using myStream As Stream = assembly.GetManifestResourceStream("EmptyDir.HelpFile.txt")
 
                 ' A VB upper bound of Length-1 allocates exactly Length bytes.
-                Dim byteArray() As Byte = New [Byte](CInt(myStream.Length - 1)) {}
+                Dim byteArray() As Byte = New Byte(CInt(myStream.Length - 1)) {}
 
                 ' Lecture du binaire
                 myStream.Read(byteArray, 0, byteArray.Length)
@@ -151,11 +151,8 @@ Module MdlMain
     End Sub
 
     Private Function ConvertByteArrayToString(ByVal byteArray As Byte()) As String
-        ' Rappel de la classe UTF8
-        Dim unicode As Encoding = Encoding.UTF8
         ' Conversion des bytes() en String
-        Dim VB_net As String = unicode.GetString(byteArray)
-        Return VB_net
+        Return Encoding.UTF8.GetString(byteArray)
     End Function
 
     ''' <summary>
