@@ -17,24 +17,24 @@ Module MdlMain
             If Help(pStr) Then Return CodeReturn
 
             ' Every value starts unset, so the checks below can tell when no switch was given.
-            Dim vParamDefault As New TParams
-            vParamDefault.Path = ""
-            vParamDefault.Action = EAction.None
-            vParamDefault.TypeAnalyse = ETypeAnalyse.NonDef
+            Dim vParam As New TParams
+            vParam.Path = ""
+            vParam.Action = EAction.None
+            vParam.TypeAnalyse = ETypeAnalyse.NonDef
 
             'Verification des parametres rentrés par l'utilisateur
             For i As Integer = 0 To pStr.Length - 1
                 ' Switches are case-insensitive. The first other argument is the path, and a
                 ' second one is rejected.
                 Select Case pStr(i).ToLower
-                    Case "/d" : vParamDefault.TypeAnalyse = vParamDefault.TypeAnalyse Or ETypeAnalyse.Directory
-                    Case "/f" : vParamDefault.TypeAnalyse = vParamDefault.TypeAnalyse Or ETypeAnalyse.File
-                    Case "/a" : vParamDefault.Action = vParamDefault.Action Or EAction.Analyse
-                    Case "/y" : vParamDefault.Action = vParamDefault.Action Or EAction.Confirm
-                    Case "/-y" : vParamDefault.Action = vParamDefault.Action Or EAction.NoConfirm
+                    Case "/d" : vParam.TypeAnalyse = vParam.TypeAnalyse Or ETypeAnalyse.Directory
+                    Case "/f" : vParam.TypeAnalyse = vParam.TypeAnalyse Or ETypeAnalyse.File
+                    Case "/a" : vParam.Action = vParam.Action Or EAction.Analyse
+                    Case "/y" : vParam.Action = vParam.Action Or EAction.Confirm
+                    Case "/-y" : vParam.Action = vParam.Action Or EAction.NoConfirm
                     Case Else
-                        If vParamDefault.Path = "" Then
-                            vParamDefault.Path = pStr(i)
+                        If vParam.Path = "" Then
+                            vParam.Path = pStr(i)
                         Else
                             ShowHelp("Parametre non valide dans la ligne de commande : " & Chr(34) & pStr(i) & Chr(34))
                             Return CodeReturn
@@ -45,21 +45,21 @@ Module MdlMain
             ' x And (x-1) is nonzero when more than one flag is set. For example, /a /y gives 12,
             ' and 12 And 11 = 8, so it is rejected. Exactly one action is required, and repeating
             ' the same switch is accepted.
-            If (CInt(vParamDefault.Action) And (CInt(vParamDefault.Action) - 1)) <> 0 Or vParamDefault.Action = EAction.None Then
+            If (vParam.Action And (vParam.Action - 1)) <> 0 Or vParam.Action = EAction.None Then
                 ShowHelp("/a, /-y et /y ne peuvent pas etre utiliser en meme temps")
                 Return CodeReturn
             End If
 
             ' The same single-flag rule applies to /d and /f, and one of them is required.
-            If (CInt(vParamDefault.TypeAnalyse) And (CInt(vParamDefault.TypeAnalyse) - 1)) <> 0 Or vParamDefault.TypeAnalyse = ETypeAnalyse.NonDef Then
+            If (vParam.TypeAnalyse And (vParam.TypeAnalyse - 1)) <> 0 Or vParam.TypeAnalyse = ETypeAnalyse.NonDef Then
                 ShowHelp("/d et /f ne peuvent pas etre utiliser en meme temps")
                 Return CodeReturn
             End If
 
             Dim tab() As String = {"/", ";", "?", "*", "+"}
             For i As Integer = 0 To tab.Length - 1
-                If vParamDefault.Path.Contains(tab(i)) Then
-                    ShowHelp("Parametre 'nom de fichier/dossier' incorrecte : " & Chr(34) & vParamDefault.Path & Chr(34))
+                If vParam.Path.Contains(tab(i)) Then
+                    ShowHelp("Parametre 'nom de fichier/dossier' incorrecte : " & Chr(34) & vParam.Path & Chr(34))
                     Return CodeReturn
                 End If
             Next
@@ -67,8 +67,8 @@ Module MdlMain
             ' With no path given, GetFullPath("") throws, and the handler below reports it with
             ' code 255.
             Console.WriteLine("")
-            Dim vNewInstance As New ClsAnalyse
-            vNewInstance.Scan(vParamDefault)
+            Dim vAnalyse As New ClsAnalyse
+            vAnalyse.Scan(vParam)
 
             Console.WriteLine("")
             Console.WriteLine("Fin de l'analyse")
